@@ -45,7 +45,7 @@ Public Class VoiceVideo : Implements IDisposable
         End Get
         Set(value As Long)
             If Me._MediaPosition Is Nothing Then Exit Property
-            Me._MediaPosition.CurrentPosition = value * StepSize
+            Me._MediaPosition.CurrentPosition = value / StepSize
         End Set
     End Property
 
@@ -104,7 +104,7 @@ Public Class VoiceVideo : Implements IDisposable
             Dim filterGraphType As Type
 
             If _FilterGraph2 Is Nothing Then
-                filterGraphType = Type.GetTypeFromCLSID(New Guid("<FILTER_GRAPH_CLSID>"))
+                filterGraphType = GetType(FilgraphManagerClass)
                 _FilterGraph2 = DirectCast(Activator.CreateInstance(filterGraphType), FilgraphManager)
             End If
 
