@@ -135,6 +135,8 @@ Public Class Photo
     ''' </summary>
     Public Function PlayStop() As Boolean
         Dim _Result As Boolean = True
+        ' This ends the playback loop at its next flag check.
+        busy_IsPlaying = False
         Return _Result
     End Function
     Private Sub OwnerPaint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs)
