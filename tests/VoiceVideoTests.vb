@@ -16,6 +16,7 @@ Public Class VoiceVideoTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        Player.Dispose()
     End Sub
 
     ''' <summary>
