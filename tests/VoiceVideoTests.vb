@@ -55,10 +55,15 @@ Public Class VoiceVideoTests
     Public Sub StopAndDisposeEndPlayback()
         Player.Items.Add(New VoiceVideoFile(MakeWav("stop.wav", 2), 100))
         Assert.True(Player.PlayStart())
+        Thread.Sleep(100)
         Assert.True(Player.PlayStop())
         Assert.False(Player.ISPlaying)
         Assert.Equal(-1, Player.CurrentPlayIndex)
         Assert.True(Player.PlayStart())
+        ' The first start's poll thread, asleep through the stop and this start, ends: one thread polls.
+        Positions = 0
+        WaitFor(Function() False, 1.2)
+        Assert.InRange(Positions, 1, 3)
         Player.Dispose()
         Assert.False(Player.ISPlaying)
         Assert.Equal("PlayStart PlayStop PlayStart PlayStop", String.Join(" ", Actions))
@@ -79,6 +84,12 @@ Public Class VoiceVideoTests
         Thread.Sleep(300)
         Assert.True(Player.CurrentPosition > held)
         Assert.Equal("PlayStart Pause PlayStart", String.Join(" ", Actions))
+        Player.PlayPause()
+        Player.PlayStart()
+        Assert.False(Player.ISPause)
+        Player.PlayPause()
+        Player.PlayStop()
+        Assert.False(Player.ISPause)
     End Sub
 
     <Fact>
@@ -100,6 +111,7 @@ Public Class VoiceVideoTests
     <Fact>
     Public Sub SeeksInSecondsAndRoundTripsThePosition()
         Player.Items.Add(New VoiceVideoFile(MakeWav("seek.wav", 2), 100))
+        Assert.Equal(0L, Player.Duration)
         Player.PlayStart()
         Player.PlayPause()
         Assert.Equal(2 * 4260, Player.Duration)
@@ -155,5 +167,10 @@ Public Class VoiceVideoTests
         Assert.False(Player.PlayStart())
         Assert.Equal(1, Player.CurrentPlayIndex)
         Assert.True(Player.ISPlaying)
+        ' An unrenderable last item: the index goes back to the start of the list.
+        Player.Items.Add(New VoiceVideoFile(notWave, 100))
+        Player.CurrentPlayIndex = 2
+        Assert.False(Player.PlayStart())
+        Assert.Equal(0, Player.CurrentPlayIndex)
     End Sub
 End Class

@@ -33,6 +33,7 @@ Public Class VoiceVideo : Implements IDisposable
     ''' </summary>
     Public ReadOnly Property Duration As Long
         Get
+            If Me._MediaPosition Is Nothing Then Return 0
             Return Me._MediaPosition.Duration * StepSize
         End Get
     End Property
@@ -79,6 +80,7 @@ Public Class VoiceVideo : Implements IDisposable
 
             If PlayNext Then PlayStart()
         Catch ex As Exception
+            PlayNext = False
         End Try
 
     End Function
@@ -115,10 +117,14 @@ Public Class VoiceVideo : Implements IDisposable
                 _FilterGraph2.RenderFile(Me.Items(CurrentPlayIndex).FileName)
             Catch ex As Exception
 
-                ' A file that cannot be rendered is skipped by trying the next item, but this call
-                ' still reports False.
+                ' A file that cannot be rendered is skipped by trying the next item, up to the end of
+                ' the list, where the index goes back to 0; this call still reports False.
                 Me.CurrentPlayIndex += 1
-                PlayStart = Me.PlayStart()
+                If Me.CurrentPlayIndex >= Me.Items.Count Then
+                    Me.CurrentPlayIndex = 0
+                Else
+                    PlayStart = Me.PlayStart()
+                End If
                 PlayStart = False
             End Try
 
@@ -140,6 +146,7 @@ Public Class VoiceVideo : Implements IDisposable
                     Me._MediaPosition.CurrentPosition = 0
                     System.Threading.Thread.Sleep(0)
                     Me._isPlaying = True
+                    Me._isPause = False
 
                     Try
                         ' IBasicAudio takes hundredths of a decibel from -10000 to 0; item volume
@@ -173,6 +180,7 @@ Public Class VoiceVideo : Implements IDisposable
         PlayStop = Me.ReleaseFilterGraph()
         If PlayStop Then
             Me._isPlaying = False
+            Me._isPause = False
             Me._PlayThreadPause = True
             Me.CurrentPlayIndex = -1
             RaiseEvent Action(ngActionType.PlayStop)
@@ -244,8 +252,9 @@ Public Class VoiceVideo : Implements IDisposable
     End Function
 
     Private Sub CheckPositionthreadMethod()
-        ' Checks twice a second; a new PlayStart ends this thread and starts another.
-        Do Until Me._PlayThreadPause
+        ' Checks twice a second; a new PlayStart ends this thread, even one asleep through it, and
+        ' starts another.
+        Do Until Me._PlayThreadPause Or Me._checkPositionThread IsNot System.Threading.Thread.CurrentThread
             If Me._FilterGraph2 Is Nothing = True Then Exit Do
             If Me._MediaPosition Is Nothing = True Then Exit Do
             If Me._MediaPosition.CurrentPosition >= Me._MediaPosition.Duration Then
