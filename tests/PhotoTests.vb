@@ -29,14 +29,32 @@ Public Class PhotoTests
         Return shot.GetPixel(x, y).ToArgb() = fill.ToArgb()
     End Function
 
+    ''' <summary>
+    ''' The image that the slideshow keeps as the start of its next transition.
+    ''' </summary>
+    Private Function Kept() As Bitmap
+        Return GetType(Photo).GetField("busy_OldImage", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Slides)
+    End Function
+
+    Private Shared Function Disposed(ByVal image As Bitmap) As Boolean
+        Try
+            Return image.Width = 0
+        Catch ex As ArgumentException
+            Return True
+        End Try
+    End Function
+
     <Fact>
     Public Sub SlideshowFitsAndCentresEachImageInTurn()
         Slides.Owner = Owner
         Slides.Items.Add(New PhotoItem(MakePng("wide.png", 400, 200, Color.Red), 1))
         Slides.Items.Add(New PhotoItem(MakePng("tall.png", 50, 100, Color.Blue), 1))
+        Slides.Items.Add(New PhotoItem(Path.Combine(Path.GetTempPath(), "no-such-file.png"), 1, PhotoEffect.Fade))
         Assert.True(Slides.PlayStart())
         ' 400x200 in 200x200 is drawn 200x100 at (0, 50).
         Assert.True(WaitFor(Function() Shows(Painted(), 100, 60, Color.Red), 2))
+        Assert.True(WaitFor(Function() Kept() IsNot Nothing, 1))
+        Dim wide As Bitmap = Kept()
         Dim shot As Bitmap = Painted()
         Assert.True(Shows(shot, 100, 140, Color.Red))
         Assert.False(Shows(shot, 100, 40, Color.Red) Or Shows(shot, 100, 160, Color.Red))
@@ -45,6 +63,9 @@ Public Class PhotoTests
         shot = Painted()
         Assert.True(Shows(shot, 140, 100, Color.Blue))
         Assert.False(Shows(shot, 40, 100, Color.Blue) Or Shows(shot, 160, 100, Color.Blue))
+        ' The slide before is disposed; the missing file is passed over and the show goes on.
+        Assert.True(WaitFor(Function() Disposed(wide), 1))
+        Assert.True(WaitFor(Function() Shows(Painted(), 100, 60, Color.Red), 4))
     End Sub
 
     <Fact>
@@ -73,9 +94,11 @@ Public Class PhotoTests
     Private Function Frames(ByVal transition As Action(Of Effects, Bitmap, Bitmap)) As List(Of Color)
         Dim effect As New Effects
         Dim centres As New List(Of Color)
-        AddHandler Owner.Paint, Sub(sender, e) If effect.CurrentImage IsNot Nothing Then centres.Add(effect.CurrentImage.GetPixel(100, 100))
+        Dim frame As Bitmap = Nothing
+        AddHandler Owner.Paint, Sub(sender, e) If effect.CurrentImage IsNot Nothing Then frame = effect.CurrentImage : centres.Add(frame.GetPixel(100, 100))
         transition(effect, Filled(100, 100, Color.Red), Filled(100, 100, Color.Blue))
         Assert.Null(effect.CurrentImage)
+        Assert.True(Disposed(frame))
         Return centres
     End Function
 

@@ -28,56 +28,65 @@ Namespace Calvotra.ngMedia
             Dim grCurr As Graphics = Graphics.FromImage(CurrentImage)
 
             For iTrans = 0 To 100 Step 10
-                ' Clearing first stops earlier frames from building up under the current one.
-                grCurr.Clear(Color.Transparent)
-                If (Not BmpLast Is Nothing) Then
-                    ' Dividing Integers with / gives a floating result, so the ratio is not
-                    ' truncated. The smaller ratio fits the whole image inside the control.
-                    Dim dbl As Single = Ctrl.Width / BmpLast.Width
-                    Dim dbl1 As Single = Ctrl.Height / BmpLast.Height
-                    If dbl1 < dbl Then
-                        dbl = dbl1
+                SyncLock Me
+                    ' Clearing first stops earlier frames from building up under the current one.
+                    grCurr.Clear(Color.Transparent)
+                    If (Not BmpLast Is Nothing) Then
+                        ' Dividing Integers with / gives a floating result, so the ratio is not
+                        ' truncated. The smaller ratio fits the whole image inside the control.
+                        Dim dbl As Single = Ctrl.Width / BmpLast.Width
+                        Dim dbl1 As Single = Ctrl.Height / BmpLast.Height
+                        If dbl1 < dbl Then
+                            dbl = dbl1
+                        End If
+                        ' For a 400x300 control and an 800x400 image, the ratios are 0.5 and 0.75, so
+                        ' the image is drawn 400x200 at (0, 50).
+                        Dim newWidth As Integer = CInt(BmpLast.Width * dbl)
+                        Dim newHeight As Integer = CInt(BmpLast.Height * dbl)
+                        ' CInt rounds halves to even, so an odd margin of 201 gives an offset of 100.
+                        Dim xWist As Integer = CInt((Ctrl.Width - newWidth) / 2)
+                        Dim yHeight As Integer = CInt((Ctrl.Height - newHeight) / 2)
+
+
+                        Dim cm As New ColorMatrix
+                        ' Matrix33 scales each pixel's alpha. With steps of 10 there are 11 frames,
+                        ' and at iTrans = 30 the old image is drawn at 0.7 and the new one at 0.3.
+                        cm.Matrix33 = CSng((100 - iTrans) / 100.0)
+                        Dim ia As New ImageAttributes
+                        ia.SetColorMatrix(cm, ColorMatrixFlag.[Default], ColorAdjustType.Bitmap)
+                        grCurr.DrawImage(BmpLast, New Rectangle(xWist, yHeight, newWidth, newHeight), 0, 0, BmpLast.Width, BmpLast.Height, GraphicsUnit.Pixel, ia)
+                        ia.Dispose()
                     End If
-                    ' For a 400x300 control and an 800x400 image, the ratios are 0.5 and 0.75, so
-                    ' the image is drawn 400x200 at (0, 50).
-                    Dim newWidth As Integer = CInt(BmpLast.Width * dbl)
-                    Dim newHeight As Integer = CInt(BmpLast.Height * dbl)
-                    ' CInt rounds halves to even, so an odd margin of 201 gives an offset of 100.
-                    Dim xWist As Integer = CInt((Ctrl.Width - newWidth) / 2)
-                    Dim yHeight As Integer = CInt((Ctrl.Height - newHeight) / 2)
+                    If (Not BmpCurr Is Nothing) Then
+                        Dim dblCurr As Single = Ctrl.Width / BmpCurr.Width
+                        Dim dbl2 As Single = Ctrl.Height / BmpCurr.Height
+                        If dbl2 < dblCurr Then
+                            dblCurr = dbl2
+                        End If
+                        Dim nwidth As Integer = CInt(BmpCurr.Width * dblCurr)
+                        Dim nheight As Integer = CInt(BmpCurr.Height * dblCurr)
+                        Dim xWist As Integer = CInt((Ctrl.Width - nwidth) / 2)
+                        Dim yHeight As Integer = CInt((Ctrl.Height - nheight) / 2)
+                        Dim cm As New ColorMatrix
+                        cm.Matrix33 = CSng((iTrans) / 100.0)
+                        Dim ia As New ImageAttributes
+                        ia.SetColorMatrix(cm, ColorMatrixFlag.[Default], ColorAdjustType.Bitmap)
 
-
-                    Dim cm As New ColorMatrix
-                    ' Matrix33 scales each pixel's alpha. With steps of 10 there are 11 frames,
-                    ' and at iTrans = 30 the old image is drawn at 0.7 and the new one at 0.3.
-                    cm.Matrix33 = CSng((100 - iTrans) / 100.0)
-                    Dim ia As New ImageAttributes
-                    ia.SetColorMatrix(cm, ColorMatrixFlag.[Default], ColorAdjustType.Bitmap)
-                    grCurr.DrawImage(BmpLast, New Rectangle(xWist, yHeight, newWidth, newHeight), 0, 0, BmpLast.Width, BmpLast.Height, GraphicsUnit.Pixel, ia)
-                End If
-                If (Not BmpCurr Is Nothing) Then
-                    Dim dblCurr As Single = Ctrl.Width / BmpCurr.Width
-                    Dim dbl2 As Single = Ctrl.Height / BmpCurr.Height
-                    If dbl2 < dblCurr Then
-                        dblCurr = dbl2
+                        grCurr.DrawImage(BmpCurr, New Rectangle(xWist, yHeight, nwidth, nheight), 0, 0, BmpCurr.Width, BmpCurr.Height, GraphicsUnit.Pixel, ia)
+                        ia.Dispose()
                     End If
-                    Dim nwidth As Integer = CInt(BmpCurr.Width * dblCurr)
-                    Dim nheight As Integer = CInt(BmpCurr.Height * dblCurr)
-                    Dim xWist As Integer = CInt((Ctrl.Width - nwidth) / 2)
-                    Dim yHeight As Integer = CInt((Ctrl.Height - nheight) / 2)
-                    Dim cm As New ColorMatrix
-                    cm.Matrix33 = CSng((iTrans) / 100.0)
-                    Dim ia As New ImageAttributes
-                    ia.SetColorMatrix(cm, ColorMatrixFlag.[Default], ColorAdjustType.Bitmap)
-
-                    grCurr.DrawImage(BmpCurr, New Rectangle(xWist, yHeight, nwidth, nheight), 0, 0, BmpCurr.Width, BmpCurr.Height, GraphicsUnit.Pixel, ia)
-                End If
+                End SyncLock
 
                 Call OnApplicationDoEvents()
             Next
 
-            ' The frame bitmap is only offered through CurrentImage while a transition runs.
-            Me.CurrentImage = Nothing
+            ' The frame bitmap is only offered through CurrentImage while a transition runs, and is
+            ' disposed with its Graphics after it. The owner's paint takes the same lock to draw it.
+            SyncLock Me
+                grCurr.Dispose()
+                Me.CurrentImage.Dispose()
+                Me.CurrentImage = Nothing
+            End SyncLock
         End Sub
 
         Public Sub EffectFadeOutIn(ByVal Last As Bitmap, ByVal Current As Bitmap, ByVal Ctrl As System.Windows.Forms.Control)
@@ -93,50 +102,60 @@ Namespace Calvotra.ngMedia
             If (Not BmpLast Is Nothing) Then
 
                 For iTrans = 0 To 100 Step 10
-                    grCurr.Clear(Color.Transparent)
-                    Dim dbl As Single = Ctrl.Width / BmpLast.Width
-                    Dim dbl1 As Single = Ctrl.Height / BmpLast.Height
-                    If dbl1 < dbl Then
-                        dbl = dbl1
-                    End If
-                    Dim newWidth As Integer = CInt(BmpLast.Width * dbl)
-                    Dim newHeight As Integer = CInt(BmpLast.Height * dbl)
-                    Dim xWist As Integer = CInt((Ctrl.Width - newWidth) / 2)
-                    Dim yHeight As Integer = CInt((Ctrl.Height - newHeight) / 2)
-                    Dim cm As New ColorMatrix
-                    cm.Matrix33 = CSng((100 - iTrans) / 100.0)
-                    Dim ia As New ImageAttributes
-                    ia.SetColorMatrix(cm, ColorMatrixFlag.[Default], ColorAdjustType.Bitmap)
-                    grCurr.DrawImage(BmpLast, New Rectangle(xWist, yHeight, newWidth, newHeight), 0, 0, BmpLast.Width, BmpLast.Height, GraphicsUnit.Pixel, ia)
+                    SyncLock Me
+                        grCurr.Clear(Color.Transparent)
+                        Dim dbl As Single = Ctrl.Width / BmpLast.Width
+                        Dim dbl1 As Single = Ctrl.Height / BmpLast.Height
+                        If dbl1 < dbl Then
+                            dbl = dbl1
+                        End If
+                        Dim newWidth As Integer = CInt(BmpLast.Width * dbl)
+                        Dim newHeight As Integer = CInt(BmpLast.Height * dbl)
+                        Dim xWist As Integer = CInt((Ctrl.Width - newWidth) / 2)
+                        Dim yHeight As Integer = CInt((Ctrl.Height - newHeight) / 2)
+                        Dim cm As New ColorMatrix
+                        cm.Matrix33 = CSng((100 - iTrans) / 100.0)
+                        Dim ia As New ImageAttributes
+                        ia.SetColorMatrix(cm, ColorMatrixFlag.[Default], ColorAdjustType.Bitmap)
+                        grCurr.DrawImage(BmpLast, New Rectangle(xWist, yHeight, newWidth, newHeight), 0, 0, BmpLast.Width, BmpLast.Height, GraphicsUnit.Pixel, ia)
+                        ia.Dispose()
+                    End SyncLock
                     Call OnApplicationDoEvents()
                 Next
             End If
             If (Not BmpCurr Is Nothing) Then
                 For iTrans = 0 To 100 Step 10
-                    grCurr.Clear(Color.Transparent)
-                    Dim dblCurr As Single = Ctrl.Width / BmpCurr.Width
-                    Dim dbl2 As Single = Ctrl.Height / BmpCurr.Height
-                    If dbl2 < dblCurr Then
-                        dblCurr = dbl2
-                    End If
-                    Dim nwidth As Integer = CInt(BmpCurr.Width * dblCurr)
-                    Dim nheight As Integer = CInt(BmpCurr.Height * dblCurr)
-                    Dim xWist As Integer = CInt((Ctrl.Width - nwidth) / 2)
-                    Dim yHeight As Integer = CInt((Ctrl.Height - nheight) / 2)
+                    SyncLock Me
+                        grCurr.Clear(Color.Transparent)
+                        Dim dblCurr As Single = Ctrl.Width / BmpCurr.Width
+                        Dim dbl2 As Single = Ctrl.Height / BmpCurr.Height
+                        If dbl2 < dblCurr Then
+                            dblCurr = dbl2
+                        End If
+                        Dim nwidth As Integer = CInt(BmpCurr.Width * dblCurr)
+                        Dim nheight As Integer = CInt(BmpCurr.Height * dblCurr)
+                        Dim xWist As Integer = CInt((Ctrl.Width - nwidth) / 2)
+                        Dim yHeight As Integer = CInt((Ctrl.Height - nheight) / 2)
 
-                    Dim cm As New ColorMatrix
-                    cm.Matrix33 = CSng((iTrans) / 100.0)
-                    Dim ia As New ImageAttributes
-                    ia.SetColorMatrix(cm, ColorMatrixFlag.[Default], ColorAdjustType.Bitmap)
+                        Dim cm As New ColorMatrix
+                        cm.Matrix33 = CSng((iTrans) / 100.0)
+                        Dim ia As New ImageAttributes
+                        ia.SetColorMatrix(cm, ColorMatrixFlag.[Default], ColorAdjustType.Bitmap)
 
-                    grCurr.DrawImage(BmpCurr, New Rectangle(xWist, yHeight, nwidth, nheight), 0, 0, BmpCurr.Width, BmpCurr.Height, GraphicsUnit.Pixel, ia)
+                        grCurr.DrawImage(BmpCurr, New Rectangle(xWist, yHeight, nwidth, nheight), 0, 0, BmpCurr.Width, BmpCurr.Height, GraphicsUnit.Pixel, ia)
+                        ia.Dispose()
+                    End SyncLock
 
                     Call OnApplicationDoEvents()
                 Next
             End If
 
 
-            Me.CurrentImage = Nothing
+            SyncLock Me
+                grCurr.Dispose()
+                Me.CurrentImage.Dispose()
+                Me.CurrentImage = Nothing
+            End SyncLock
         End Sub
 
         Public Sub EffectFadeIn(ByVal Last As Bitmap, ByVal Current As Bitmap, ByVal Ctrl As System.Windows.Forms.Control)
@@ -149,24 +168,26 @@ Namespace Calvotra.ngMedia
             If (Not BmpCurr Is Nothing) Then
 
                 For iTrans = 0 To 100 Step 10
-                    ' When Last is Nothing, the frame is not cleared. Each partly transparent pass
-                    ' of the new image then builds on the one before.
-                    If (Not Last Is Nothing) Then
-                        grCurr.Clear(Color.Transparent)
-                        Dim dbl As Single = Ctrl.Width / Last.Width
-                        Dim dbl1 As Single = Ctrl.Height / Last.Height
-                        If dbl1 < dbl Then
-                            dbl = dbl1
+                    SyncLock Me
+                        ' When Last is Nothing, the frame is not cleared. Each partly transparent pass
+                        ' of the new image then builds on the one before.
+                        If (Not Last Is Nothing) Then
+                            grCurr.Clear(Color.Transparent)
+                            Dim dbl As Single = Ctrl.Width / Last.Width
+                            Dim dbl1 As Single = Ctrl.Height / Last.Height
+                            If dbl1 < dbl Then
+                                dbl = dbl1
+                            End If
+                            Dim newWidth As Integer = CInt(Last.Width * dbl)
+                            Dim newHeight As Integer = CInt(Last.Height * dbl)
+
+
+                            Dim xWist As Integer = CInt((Ctrl.Width - newWidth) / 2)
+                            Dim yHeight As Integer = CInt((Ctrl.Height - newHeight) / 2)
+                            ' The old image is drawn fully opaque under the fading-in new image.
+                            grCurr.DrawImage(Last, New Rectangle(xWist, yHeight, newWidth, newHeight), 0, 0, Last.Width, Last.Height, GraphicsUnit.Pixel)
                         End If
-                        Dim newWidth As Integer = CInt(Last.Width * dbl)
-                        Dim newHeight As Integer = CInt(Last.Height * dbl)
-
-
-                        Dim xWist As Integer = CInt((Ctrl.Width - newWidth) / 2)
-                        Dim yHeight As Integer = CInt((Ctrl.Height - newHeight) / 2)
-                        ' The old image is drawn fully opaque under the fading-in new image.
-                        grCurr.DrawImage(Last, New Rectangle(xWist, yHeight, newWidth, newHeight), 0, 0, Last.Width, Last.Height, GraphicsUnit.Pixel)
-                    End If
+                    End SyncLock
 
                     ' A drawing failure here is swallowed. The refresh for that frame is skipped
                     ' too.
@@ -185,14 +206,21 @@ Namespace Calvotra.ngMedia
                         Dim ia As New ImageAttributes
                         ia.SetColorMatrix(cm, ColorMatrixFlag.[Default], ColorAdjustType.Bitmap)
 
-                        grCurr.DrawImage(BmpCurr, New Rectangle(xWist, yHeight, nwidth, nheight), 0, 0, BmpCurr.Width, BmpCurr.Height, GraphicsUnit.Pixel, ia)
+                        SyncLock Me
+                            grCurr.DrawImage(BmpCurr, New Rectangle(xWist, yHeight, nwidth, nheight), 0, 0, BmpCurr.Width, BmpCurr.Height, GraphicsUnit.Pixel, ia)
+                            ia.Dispose()
+                        End SyncLock
                         Call OnApplicationDoEvents()
                     Catch ex As Exception
 
                     End Try
                 Next
             End If
-            Me.CurrentImage = Nothing
+            SyncLock Me
+                grCurr.Dispose()
+                Me.CurrentImage.Dispose()
+                Me.CurrentImage = Nothing
+            End SyncLock
         End Sub
         Private Sub OnApplicationDoEvents() 'DoEvents cross thread
             If CurrentCtrl.InvokeRequired Then

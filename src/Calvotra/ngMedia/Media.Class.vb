@@ -80,15 +80,22 @@ Public Class Photo
             _Result = False
         End If
         If _Result Then
-            Dim busy__BackdoorPlay As New ThreadStart(AddressOf BackdoorPlay)
-            Dim busy__BackdoorPlayThread As New Thread(busy__BackdoorPlay)
+            ' A playback thread that still runs, even one that PlayStop has just told to end, goes on;
+            ' a second one is started only when none runs.
+            If busy__BackdoorPlayThread IsNot Nothing AndAlso busy__BackdoorPlayThread.IsAlive Then
+                busy_IsPlaying = True
+            Else
+                Dim busy__BackdoorPlay As New ThreadStart(AddressOf BackdoorPlay)
+                busy__BackdoorPlayThread = New Thread(busy__BackdoorPlay)
 
-            ' Playback runs on its own thread, so PlayStart returns at once.
-            busy__BackdoorPlayThread.Start()
+                ' Playback runs on its own thread, so PlayStart returns at once.
+                busy__BackdoorPlayThread.Start()
+            End If
 
         End If
         Return _Result
     End Function
+    Private busy__BackdoorPlayThread As Thread
     Private busy_ActiveImage_Index As Integer = -1
     Private busy_EffectObject As New Effects
     Private busy_OldImage As Bitmap = Nothing
@@ -100,20 +107,27 @@ Public Class Photo
             For _capt As Integer = 0 To Items.Count - 1
 
                 busy_ActiveImage_Index = _capt
-                Select Case Items.Item(busy_ActiveImage_Index).Effect
+                ' A file that is missing or no image leaves its slide blank, and the show goes on.
+                Try
+                    Dim busy_NewImage As New Bitmap(Items.Item(busy_ActiveImage_Index).FileName)
+                    Select Case Items.Item(busy_ActiveImage_Index).Effect
 
-                    Case PhotoEffect.None
-                        ' Clearing the effect frame makes OwnerPaint draw the scaled file instead.
-                        busy_EffectObject.CurrentImage = Nothing
-                    Case PhotoEffect.Fade
-                        busy_EffectObject.EffectFade(busy_OldImage, New Bitmap(Items.Item(busy_ActiveImage_Index).FileName), busy_Owner)
-                    Case PhotoEffect.FadeOutIn
-                        busy_EffectObject.EffectFadeOutIn(busy_OldImage, New Bitmap(Items.Item(busy_ActiveImage_Index).FileName), busy_Owner)
-                    Case PhotoEffect.FadeIn
-                        busy_EffectObject.EffectFadeIn(busy_OldImage, New Bitmap(Items.Item(busy_ActiveImage_Index).FileName), busy_Owner)
-                End Select
-                ' This keeps the shown image as the starting picture for the next transition.
-                busy_OldImage = New Bitmap(Items.Item(busy_ActiveImage_Index).FileName)
+                        Case PhotoEffect.None
+                            ' Clearing the effect frame makes OwnerPaint draw the scaled file instead.
+                            busy_EffectObject.CurrentImage = Nothing
+                        Case PhotoEffect.Fade
+                            busy_EffectObject.EffectFade(busy_OldImage, busy_NewImage, busy_Owner)
+                        Case PhotoEffect.FadeOutIn
+                            busy_EffectObject.EffectFadeOutIn(busy_OldImage, busy_NewImage, busy_Owner)
+                        Case PhotoEffect.FadeIn
+                            busy_EffectObject.EffectFadeIn(busy_OldImage, busy_NewImage, busy_Owner)
+                    End Select
+                    ' This keeps the shown image as the starting picture for the next transition, and
+                    ' disposes the one before.
+                    If busy_OldImage IsNot Nothing Then busy_OldImage.Dispose()
+                    busy_OldImage = busy_NewImage
+                Catch ex As Exception
+                End Try
                 busy_Owner.Invalidate()
                 Dim busy_m_Time As Long = Now.Ticks
                 ' Ticks are 100 ns units, so dividing by 10,000,000 gives seconds. The division is
@@ -143,23 +157,27 @@ Public Class Photo
         If Not ISPlaying Or ISPause Then
             Return
         ElseIf busy_EffectObject.CurrentImage IsNot Nothing Then
-            e.Graphics.DrawImage(busy_EffectObject.CurrentImage, 0, 0)
+            ' The transition draws and disposes its frame on the playback thread under this lock.
+            SyncLock busy_EffectObject
+                If busy_EffectObject.CurrentImage IsNot Nothing Then e.Graphics.DrawImage(busy_EffectObject.CurrentImage, 0, 0)
+            End SyncLock
             Return
         End If
         Try
-            Dim _Bitmap As New Bitmap(Items.Item(busy_ActiveImage_Index).FileName)
-            Dim m_H As Integer
-            ' This is a fit-inside scale that uses the smaller of the two ratios. For an 800x600
-            ' control and a 1600x900 image, the ratios are 0.5 and 0.667, so the image is drawn at
-            ' 800x450 with a top offset of 75.
-            Dim _Scale As Single = CSng(busy_Owner.Width / _Bitmap.Width)
-            Dim _ScaleH As Single = CSng(busy_Owner.Height / _Bitmap.Height)
-            If _ScaleH < _Scale Then
-                _Scale = _ScaleH
-            End If
-            Dim m_W As Integer = CInt(_Bitmap.Width * _Scale)
-            m_H = CInt(_Bitmap.Height * _Scale)
-            e.Graphics.DrawImage(_Bitmap, CInt((busy_Owner.Width - m_W) / 2), CInt((busy_Owner.Height - m_H) / 2), m_W, m_H)
+            Using _Bitmap As New Bitmap(Items.Item(busy_ActiveImage_Index).FileName)
+                Dim m_H As Integer
+                ' This is a fit-inside scale that uses the smaller of the two ratios. For an 800x600
+                ' control and a 1600x900 image, the ratios are 0.5 and 0.667, so the image is drawn at
+                ' 800x450 with a top offset of 75.
+                Dim _Scale As Single = CSng(busy_Owner.Width / _Bitmap.Width)
+                Dim _ScaleH As Single = CSng(busy_Owner.Height / _Bitmap.Height)
+                If _ScaleH < _Scale Then
+                    _Scale = _ScaleH
+                End If
+                Dim m_W As Integer = CInt(_Bitmap.Width * _Scale)
+                m_H = CInt(_Bitmap.Height * _Scale)
+                e.Graphics.DrawImage(_Bitmap, CInt((busy_Owner.Width - m_W) / 2), CInt((busy_Owner.Height - m_H) / 2), m_W, m_H)
+            End Using
         Catch exp As Exception
         End Try
     End Sub
