@@ -33,7 +33,7 @@ Public Class PhotoTests
     ''' The image that the slideshow keeps as the start of its next transition.
     ''' </summary>
     Private Function Kept() As Bitmap
-        Return GetType(Photo).GetField("busy_OldImage", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Slides)
+        Return GetType(Photo).GetField("_OldImage", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Slides)
     End Function
 
     Private Shared Function Disposed(ByVal image As Bitmap) As Boolean

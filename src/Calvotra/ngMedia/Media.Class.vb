@@ -42,29 +42,29 @@ Public Class Photo
     ''' Image List For findency effect.
     ''' </summary>
     Public Property Items As New List(Of PhotoItem)
-    Private busy_Owner As Control
+    Private _Owner As Control
     Public Property Owner As Object
         Get
-            Return busy_Owner
+            Return _Owner
         End Get
         Set(ByVal value As Object)
             ' The value must be a Control, or CType throws. Setting it subscribes the control's
             ' Paint event.
-            busy_Owner = CType(value, Control)
-            AddHandler busy_Owner.Paint, AddressOf OwnerPaint
+            _Owner = CType(value, Control)
+            AddHandler _Owner.Paint, AddressOf OwnerPaint
         End Set
     End Property
 
-    Private busy_IsPlaying As Boolean
+    Private _IsPlaying As Boolean
     Public ReadOnly Property ISPlaying As Boolean
         Get
-            Return busy_IsPlaying
+            Return _IsPlaying
         End Get
     End Property
-    Private busy_IsPause As Boolean
+    Private _IsPause As Boolean
     Public ReadOnly Property ISPause As Boolean
         Get
-            Return busy_IsPause
+            Return _IsPause
         End Get
     End Property
 
@@ -82,62 +82,62 @@ Public Class Photo
         If _Result Then
             ' A playback thread that still runs, even one that PlayStop has just told to end, goes on;
             ' a second one is started only when none runs.
-            If busy__BackdoorPlayThread IsNot Nothing AndAlso busy__BackdoorPlayThread.IsAlive Then
-                busy_IsPlaying = True
+            If _BackgroundPlayThread IsNot Nothing AndAlso _BackgroundPlayThread.IsAlive Then
+                _IsPlaying = True
             Else
-                Dim busy__BackdoorPlay As New ThreadStart(AddressOf BackdoorPlay)
-                busy__BackdoorPlayThread = New Thread(busy__BackdoorPlay)
+                Dim _BackgroundPlay As New ThreadStart(AddressOf BackgroundPlay)
+                _BackgroundPlayThread = New Thread(_BackgroundPlay)
 
                 ' Playback runs on its own thread, so PlayStart returns at once.
-                busy__BackdoorPlayThread.Start()
+                _BackgroundPlayThread.Start()
             End If
 
         End If
         Return _Result
     End Function
-    Private busy__BackdoorPlayThread As Thread
-    Private busy_ActiveImage_Index As Integer = -1
-    Private busy_EffectObject As New Effects
-    Private busy_OldImage As Bitmap = Nothing
-    Private Sub BackdoorPlay()
-        busy_IsPause = False
-        busy_IsPlaying = True
-        Do While busy_IsPlaying
+    Private _BackgroundPlayThread As Thread
+    Private _ActiveImage_Index As Integer = -1
+    Private _EffectObject As New Effects
+    Private _OldImage As Bitmap = Nothing
+    Private Sub BackgroundPlay()
+        _IsPause = False
+        _IsPlaying = True
+        Do While _IsPlaying
 
-            For _capt As Integer = 0 To Items.Count - 1
+            For _Index As Integer = 0 To Items.Count - 1
 
-                busy_ActiveImage_Index = _capt
+                _ActiveImage_Index = _Index
                 ' A file that is missing or no image leaves its slide blank, and the show goes on.
                 Try
-                    Dim busy_NewImage As New Bitmap(Items.Item(busy_ActiveImage_Index).FileName)
-                    Select Case Items.Item(busy_ActiveImage_Index).Effect
+                    Dim _NewImage As New Bitmap(Items.Item(_ActiveImage_Index).FileName)
+                    Select Case Items.Item(_ActiveImage_Index).Effect
 
                         Case PhotoEffect.None
                             ' Clearing the effect frame makes OwnerPaint draw the scaled file instead.
-                            busy_EffectObject.CurrentImage = Nothing
+                            _EffectObject.CurrentImage = Nothing
                         Case PhotoEffect.Fade
-                            busy_EffectObject.EffectFade(busy_OldImage, busy_NewImage, busy_Owner)
+                            _EffectObject.EffectFade(_OldImage, _NewImage, _Owner)
                         Case PhotoEffect.FadeOutIn
-                            busy_EffectObject.EffectFadeOutIn(busy_OldImage, busy_NewImage, busy_Owner)
+                            _EffectObject.EffectFadeOutIn(_OldImage, _NewImage, _Owner)
                         Case PhotoEffect.FadeIn
-                            busy_EffectObject.EffectFadeIn(busy_OldImage, busy_NewImage, busy_Owner)
+                            _EffectObject.EffectFadeIn(_OldImage, _NewImage, _Owner)
                     End Select
                     ' This keeps the shown image as the starting picture for the next transition, and
                     ' disposes the one before.
-                    If busy_OldImage IsNot Nothing Then busy_OldImage.Dispose()
-                    busy_OldImage = busy_NewImage
+                    If _OldImage IsNot Nothing Then _OldImage.Dispose()
+                    _OldImage = _NewImage
                 Catch ex As Exception
                 End Try
-                busy_Owner.Invalidate()
-                Dim busy_m_Time As Long = Now.Ticks
+                _Owner.Invalidate()
+                Dim m_Time As Long = Now.Ticks
                 ' Ticks are 100 ns units, so dividing by 10,000,000 gives seconds. The division is
                 ' floating point, so 29.9 seconds is still under a TimeOut of 30.
-                Do While (Now.Ticks - busy_m_Time) / 10000000 < Items.Item(busy_ActiveImage_Index).TimeOut
+                Do While (Now.Ticks - m_Time) / 10000000 < Items.Item(_ActiveImage_Index).TimeOut
                     Thread.Sleep(100)
                     Application.DoEvents()
                     ' The stop flag is checked after every 100 ms sleep. Leaving the For returns
                     ' to the Do While, which then ends the thread.
-                    If Not busy_IsPlaying Then
+                    If Not _IsPlaying Then
                         Exit For
                     End If
                 Loop
@@ -150,33 +150,33 @@ Public Class Photo
     Public Function PlayStop() As Boolean
         Dim _Result As Boolean = True
         ' This ends the playback loop at its next flag check.
-        busy_IsPlaying = False
+        _IsPlaying = False
         Return _Result
     End Function
     Private Sub OwnerPaint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs)
         If Not ISPlaying Or ISPause Then
             Return
-        ElseIf busy_EffectObject.CurrentImage IsNot Nothing Then
+        ElseIf _EffectObject.CurrentImage IsNot Nothing Then
             ' The transition draws and disposes its frame on the playback thread under this lock.
-            SyncLock busy_EffectObject
-                If busy_EffectObject.CurrentImage IsNot Nothing Then e.Graphics.DrawImage(busy_EffectObject.CurrentImage, 0, 0)
+            SyncLock _EffectObject
+                If _EffectObject.CurrentImage IsNot Nothing Then e.Graphics.DrawImage(_EffectObject.CurrentImage, 0, 0)
             End SyncLock
             Return
         End If
         Try
-            Using _Bitmap As New Bitmap(Items.Item(busy_ActiveImage_Index).FileName)
+            Using _Bitmap As New Bitmap(Items.Item(_ActiveImage_Index).FileName)
                 Dim m_H As Integer
                 ' This is a fit-inside scale that uses the smaller of the two ratios. For an 800x600
                 ' control and a 1600x900 image, the ratios are 0.5 and 0.667, so the image is drawn at
                 ' 800x450 with a top offset of 75.
-                Dim _Scale As Single = CSng(busy_Owner.Width / _Bitmap.Width)
-                Dim _ScaleH As Single = CSng(busy_Owner.Height / _Bitmap.Height)
+                Dim _Scale As Single = CSng(_Owner.Width / _Bitmap.Width)
+                Dim _ScaleH As Single = CSng(_Owner.Height / _Bitmap.Height)
                 If _ScaleH < _Scale Then
                     _Scale = _ScaleH
                 End If
                 Dim m_W As Integer = CInt(_Bitmap.Width * _Scale)
                 m_H = CInt(_Bitmap.Height * _Scale)
-                e.Graphics.DrawImage(_Bitmap, CInt((busy_Owner.Width - m_W) / 2), CInt((busy_Owner.Height - m_H) / 2), m_W, m_H)
+                e.Graphics.DrawImage(_Bitmap, CInt((_Owner.Width - m_W) / 2), CInt((_Owner.Height - m_H) / 2), m_W, m_H)
             End Using
         Catch exp As Exception
         End Try
@@ -184,17 +184,17 @@ Public Class Photo
 
 
 #Region "IDisposable Support"
-    Private busy_disposedValue As Boolean ' To detect redundant calls
+    Private disposedValue As Boolean ' To detect redundant calls
 
     ' IDisposable
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
-        If Not Me.busy_disposedValue Then
+        If Not Me.disposedValue Then
             If disposing Then
                 ' This ends the playback loop at its next flag check.
-                busy_IsPlaying = False
+                _IsPlaying = False
             End If
         End If
-        Me.busy_disposedValue = True
+        Me.disposedValue = True
     End Sub
 
 
