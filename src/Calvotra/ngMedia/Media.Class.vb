@@ -85,8 +85,7 @@ Public Class Photo
             If _BackgroundPlayThread IsNot Nothing AndAlso _BackgroundPlayThread.IsAlive Then
                 _IsPlaying = True
             Else
-                Dim _BackgroundPlay As New ThreadStart(AddressOf BackgroundPlay)
-                _BackgroundPlayThread = New Thread(_BackgroundPlay)
+                _BackgroundPlayThread = New Thread(AddressOf BackgroundPlay)
 
                 ' Playback runs on its own thread, so PlayStart returns at once.
                 _BackgroundPlayThread.Start()
@@ -130,9 +129,9 @@ Public Class Photo
                 End Try
                 _Owner.Invalidate()
                 Dim m_Time As Long = Now.Ticks
-                ' Ticks are 100 ns units, so dividing by 10,000,000 gives seconds. The division is
+                ' Ticks are 100 ns units, so dividing by TicksPerSecond gives seconds. The division is
                 ' floating point, so 29.9 seconds is still under a TimeOut of 30.
-                Do While (Now.Ticks - m_Time) / 10000000 < Items.Item(_ActiveImage_Index).TimeOut
+                Do While (Now.Ticks - m_Time) / TimeSpan.TicksPerSecond < Items.Item(_ActiveImage_Index).TimeOut
                     Thread.Sleep(100)
                     Application.DoEvents()
                     ' The stop flag is checked after every 100 ms sleep. Leaving the For returns
@@ -148,10 +147,9 @@ Public Class Photo
     ''' Stop view images.
     ''' </summary>
     Public Function PlayStop() As Boolean
-        Dim _Result As Boolean = True
         ' This ends the playback loop at its next flag check.
         _IsPlaying = False
-        Return _Result
+        Return True
     End Function
     Private Sub OwnerPaint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs)
         If Not ISPlaying Or ISPause Then
