@@ -44,7 +44,7 @@ Namespace Calvotra.ngMedia
                         Dim newWidth As Integer = CInt(BmpLast.Width * dbl)
                         Dim newHeight As Integer = CInt(BmpLast.Height * dbl)
                         ' CInt rounds halves to even, so an odd margin of 201 gives an offset of 100.
-                        Dim xWist As Integer = CInt((Ctrl.Width - newWidth) / 2)
+                        Dim xWidth As Integer = CInt((Ctrl.Width - newWidth) / 2)
                         Dim yHeight As Integer = CInt((Ctrl.Height - newHeight) / 2)
 
 
@@ -54,7 +54,7 @@ Namespace Calvotra.ngMedia
                         cm.Matrix33 = CSng((100 - iTrans) / 100.0)
                         Dim ia As New ImageAttributes
                         ia.SetColorMatrix(cm, ColorMatrixFlag.[Default], ColorAdjustType.Bitmap)
-                        grCurr.DrawImage(BmpLast, New Rectangle(xWist, yHeight, newWidth, newHeight), 0, 0, BmpLast.Width, BmpLast.Height, GraphicsUnit.Pixel, ia)
+                        grCurr.DrawImage(BmpLast, New Rectangle(xWidth, yHeight, newWidth, newHeight), 0, 0, BmpLast.Width, BmpLast.Height, GraphicsUnit.Pixel, ia)
                         ia.Dispose()
                     End If
                     If (Not BmpCurr Is Nothing) Then
@@ -65,14 +65,14 @@ Namespace Calvotra.ngMedia
                         End If
                         Dim nwidth As Integer = CInt(BmpCurr.Width * dblCurr)
                         Dim nheight As Integer = CInt(BmpCurr.Height * dblCurr)
-                        Dim xWist As Integer = CInt((Ctrl.Width - nwidth) / 2)
+                        Dim xWidth As Integer = CInt((Ctrl.Width - nwidth) / 2)
                         Dim yHeight As Integer = CInt((Ctrl.Height - nheight) / 2)
                         Dim cm As New ColorMatrix
                         cm.Matrix33 = CSng((iTrans) / 100.0)
                         Dim ia As New ImageAttributes
                         ia.SetColorMatrix(cm, ColorMatrixFlag.[Default], ColorAdjustType.Bitmap)
 
-                        grCurr.DrawImage(BmpCurr, New Rectangle(xWist, yHeight, nwidth, nheight), 0, 0, BmpCurr.Width, BmpCurr.Height, GraphicsUnit.Pixel, ia)
+                        grCurr.DrawImage(BmpCurr, New Rectangle(xWidth, yHeight, nwidth, nheight), 0, 0, BmpCurr.Width, BmpCurr.Height, GraphicsUnit.Pixel, ia)
                         ia.Dispose()
                     End If
                 End SyncLock
@@ -111,13 +111,13 @@ Namespace Calvotra.ngMedia
                         End If
                         Dim newWidth As Integer = CInt(BmpLast.Width * dbl)
                         Dim newHeight As Integer = CInt(BmpLast.Height * dbl)
-                        Dim xWist As Integer = CInt((Ctrl.Width - newWidth) / 2)
+                        Dim xWidth As Integer = CInt((Ctrl.Width - newWidth) / 2)
                         Dim yHeight As Integer = CInt((Ctrl.Height - newHeight) / 2)
                         Dim cm As New ColorMatrix
                         cm.Matrix33 = CSng((100 - iTrans) / 100.0)
                         Dim ia As New ImageAttributes
                         ia.SetColorMatrix(cm, ColorMatrixFlag.[Default], ColorAdjustType.Bitmap)
-                        grCurr.DrawImage(BmpLast, New Rectangle(xWist, yHeight, newWidth, newHeight), 0, 0, BmpLast.Width, BmpLast.Height, GraphicsUnit.Pixel, ia)
+                        grCurr.DrawImage(BmpLast, New Rectangle(xWidth, yHeight, newWidth, newHeight), 0, 0, BmpLast.Width, BmpLast.Height, GraphicsUnit.Pixel, ia)
                         ia.Dispose()
                     End SyncLock
                     Call OnApplicationDoEvents()
@@ -134,7 +134,7 @@ Namespace Calvotra.ngMedia
                         End If
                         Dim nwidth As Integer = CInt(BmpCurr.Width * dblCurr)
                         Dim nheight As Integer = CInt(BmpCurr.Height * dblCurr)
-                        Dim xWist As Integer = CInt((Ctrl.Width - nwidth) / 2)
+                        Dim xWidth As Integer = CInt((Ctrl.Width - nwidth) / 2)
                         Dim yHeight As Integer = CInt((Ctrl.Height - nheight) / 2)
 
                         Dim cm As New ColorMatrix
@@ -142,7 +142,7 @@ Namespace Calvotra.ngMedia
                         Dim ia As New ImageAttributes
                         ia.SetColorMatrix(cm, ColorMatrixFlag.[Default], ColorAdjustType.Bitmap)
 
-                        grCurr.DrawImage(BmpCurr, New Rectangle(xWist, yHeight, nwidth, nheight), 0, 0, BmpCurr.Width, BmpCurr.Height, GraphicsUnit.Pixel, ia)
+                        grCurr.DrawImage(BmpCurr, New Rectangle(xWidth, yHeight, nwidth, nheight), 0, 0, BmpCurr.Width, BmpCurr.Height, GraphicsUnit.Pixel, ia)
                         ia.Dispose()
                     End SyncLock
 
@@ -182,10 +182,10 @@ Namespace Calvotra.ngMedia
                             Dim newHeight As Integer = CInt(Last.Height * dbl)
 
 
-                            Dim xWist As Integer = CInt((Ctrl.Width - newWidth) / 2)
+                            Dim xWidth As Integer = CInt((Ctrl.Width - newWidth) / 2)
                             Dim yHeight As Integer = CInt((Ctrl.Height - newHeight) / 2)
                             ' The old image is drawn fully opaque under the fading-in new image.
-                            grCurr.DrawImage(Last, New Rectangle(xWist, yHeight, newWidth, newHeight), 0, 0, Last.Width, Last.Height, GraphicsUnit.Pixel)
+                            grCurr.DrawImage(Last, New Rectangle(xWidth, yHeight, newWidth, newHeight), 0, 0, Last.Width, Last.Height, GraphicsUnit.Pixel)
                         End If
                     End SyncLock
 
@@ -199,7 +199,7 @@ Namespace Calvotra.ngMedia
                         End If
                         Dim nwidth As Integer = CInt(BmpCurr.Width * dblCurr)
                         Dim nheight As Integer = CInt(BmpCurr.Height * dblCurr)
-                        Dim xWist As Integer = CInt((Ctrl.Width - nwidth) / 2)
+                        Dim xWidth As Integer = CInt((Ctrl.Width - nwidth) / 2)
                         Dim yHeight As Integer = CInt((Ctrl.Height - nheight) / 2)
                         Dim cm As New ColorMatrix
                         cm.Matrix33 = CSng((iTrans) / 100.0)
@@ -207,7 +207,7 @@ Namespace Calvotra.ngMedia
                         ia.SetColorMatrix(cm, ColorMatrixFlag.[Default], ColorAdjustType.Bitmap)
 
                         SyncLock Me
-                            grCurr.DrawImage(BmpCurr, New Rectangle(xWist, yHeight, nwidth, nheight), 0, 0, BmpCurr.Width, BmpCurr.Height, GraphicsUnit.Pixel, ia)
+                            grCurr.DrawImage(BmpCurr, New Rectangle(xWidth, yHeight, nwidth, nheight), 0, 0, BmpCurr.Width, BmpCurr.Height, GraphicsUnit.Pixel, ia)
                             ia.Dispose()
                         End SyncLock
                         Call OnApplicationDoEvents()
