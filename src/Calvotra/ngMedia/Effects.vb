@@ -19,8 +19,6 @@ Namespace Calvotra.ngMedia
             ' OnApplicationDoEvents takes no arguments, so the control is passed through this
             ' field. Two transitions running at once on one instance would share it.
             CurrentCtrl = Ctrl
-            Dim BmpCurr As Bitmap = Current
-            Dim BmpLast As Bitmap = Last
 
             ' GDI+ rejects a zero width or height, so this throws when the control has no area.
             Me.CurrentImage = New Bitmap(Ctrl.Width, Ctrl.Height)
@@ -31,18 +29,18 @@ Namespace Calvotra.ngMedia
                 SyncLock Me
                     ' Clearing first stops earlier frames from building up under the current one.
                     grCurr.Clear(Color.Transparent)
-                    If (Not BmpLast Is Nothing) Then
+                    If (Not Last Is Nothing) Then
                         ' Dividing Integers with / gives a floating result, so the ratio is not
                         ' truncated. The smaller ratio fits the whole image inside the control.
-                        Dim dbl As Single = Ctrl.Width / BmpLast.Width
-                        Dim dbl1 As Single = Ctrl.Height / BmpLast.Height
+                        Dim dbl As Single = Ctrl.Width / Last.Width
+                        Dim dbl1 As Single = Ctrl.Height / Last.Height
                         If dbl1 < dbl Then
                             dbl = dbl1
                         End If
                         ' For a 400x300 control and an 800x400 image, the ratios are 0.5 and 0.75, so
                         ' the image is drawn 400x200 at (0, 50).
-                        Dim newWidth As Integer = CInt(BmpLast.Width * dbl)
-                        Dim newHeight As Integer = CInt(BmpLast.Height * dbl)
+                        Dim newWidth As Integer = CInt(Last.Width * dbl)
+                        Dim newHeight As Integer = CInt(Last.Height * dbl)
                         ' CInt rounds halves to even, so an odd margin of 201 gives an offset of 100.
                         Dim xWidth As Integer = CInt((Ctrl.Width - newWidth) / 2)
                         Dim yHeight As Integer = CInt((Ctrl.Height - newHeight) / 2)
@@ -54,17 +52,17 @@ Namespace Calvotra.ngMedia
                         cm.Matrix33 = CSng((100 - iTrans) / 100.0)
                         Dim ia As New ImageAttributes
                         ia.SetColorMatrix(cm, ColorMatrixFlag.[Default], ColorAdjustType.Bitmap)
-                        grCurr.DrawImage(BmpLast, New Rectangle(xWidth, yHeight, newWidth, newHeight), 0, 0, BmpLast.Width, BmpLast.Height, GraphicsUnit.Pixel, ia)
+                        grCurr.DrawImage(Last, New Rectangle(xWidth, yHeight, newWidth, newHeight), 0, 0, Last.Width, Last.Height, GraphicsUnit.Pixel, ia)
                         ia.Dispose()
                     End If
-                    If (Not BmpCurr Is Nothing) Then
-                        Dim dblCurr As Single = Ctrl.Width / BmpCurr.Width
-                        Dim dbl2 As Single = Ctrl.Height / BmpCurr.Height
+                    If (Not Current Is Nothing) Then
+                        Dim dblCurr As Single = Ctrl.Width / Current.Width
+                        Dim dbl2 As Single = Ctrl.Height / Current.Height
                         If dbl2 < dblCurr Then
                             dblCurr = dbl2
                         End If
-                        Dim nwidth As Integer = CInt(BmpCurr.Width * dblCurr)
-                        Dim nheight As Integer = CInt(BmpCurr.Height * dblCurr)
+                        Dim nwidth As Integer = CInt(Current.Width * dblCurr)
+                        Dim nheight As Integer = CInt(Current.Height * dblCurr)
                         Dim xWidth As Integer = CInt((Ctrl.Width - nwidth) / 2)
                         Dim yHeight As Integer = CInt((Ctrl.Height - nheight) / 2)
                         Dim cm As New ColorMatrix
@@ -72,7 +70,7 @@ Namespace Calvotra.ngMedia
                         Dim ia As New ImageAttributes
                         ia.SetColorMatrix(cm, ColorMatrixFlag.[Default], ColorAdjustType.Bitmap)
 
-                        grCurr.DrawImage(BmpCurr, New Rectangle(xWidth, yHeight, nwidth, nheight), 0, 0, BmpCurr.Width, BmpCurr.Height, GraphicsUnit.Pixel, ia)
+                        grCurr.DrawImage(Current, New Rectangle(xWidth, yHeight, nwidth, nheight), 0, 0, Current.Width, Current.Height, GraphicsUnit.Pixel, ia)
                         ia.Dispose()
                     End If
                 End SyncLock
@@ -91,49 +89,47 @@ Namespace Calvotra.ngMedia
 
         Public Sub EffectFadeOutIn(ByVal Last As Bitmap, ByVal Current As Bitmap, ByVal Ctrl As System.Windows.Forms.Control)
             CurrentCtrl = Ctrl
-            Dim BmpCurr As Bitmap = Current
-            Dim BmpLast As Bitmap = Last
 
             Me.CurrentImage = New Bitmap(Ctrl.Width, Ctrl.Height)
             Dim iTrans As Integer
             Dim grCurr As Graphics = Graphics.FromImage(CurrentImage)
             ' The old image fades fully out before the new one starts. The frame where the old
             ' image reaches alpha 0 shows nothing.
-            If (Not BmpLast Is Nothing) Then
+            If (Not Last Is Nothing) Then
 
                 For iTrans = 0 To 100 Step 10
                     SyncLock Me
                         grCurr.Clear(Color.Transparent)
-                        Dim dbl As Single = Ctrl.Width / BmpLast.Width
-                        Dim dbl1 As Single = Ctrl.Height / BmpLast.Height
+                        Dim dbl As Single = Ctrl.Width / Last.Width
+                        Dim dbl1 As Single = Ctrl.Height / Last.Height
                         If dbl1 < dbl Then
                             dbl = dbl1
                         End If
-                        Dim newWidth As Integer = CInt(BmpLast.Width * dbl)
-                        Dim newHeight As Integer = CInt(BmpLast.Height * dbl)
+                        Dim newWidth As Integer = CInt(Last.Width * dbl)
+                        Dim newHeight As Integer = CInt(Last.Height * dbl)
                         Dim xWidth As Integer = CInt((Ctrl.Width - newWidth) / 2)
                         Dim yHeight As Integer = CInt((Ctrl.Height - newHeight) / 2)
                         Dim cm As New ColorMatrix
                         cm.Matrix33 = CSng((100 - iTrans) / 100.0)
                         Dim ia As New ImageAttributes
                         ia.SetColorMatrix(cm, ColorMatrixFlag.[Default], ColorAdjustType.Bitmap)
-                        grCurr.DrawImage(BmpLast, New Rectangle(xWidth, yHeight, newWidth, newHeight), 0, 0, BmpLast.Width, BmpLast.Height, GraphicsUnit.Pixel, ia)
+                        grCurr.DrawImage(Last, New Rectangle(xWidth, yHeight, newWidth, newHeight), 0, 0, Last.Width, Last.Height, GraphicsUnit.Pixel, ia)
                         ia.Dispose()
                     End SyncLock
                     Call OnApplicationDoEvents()
                 Next
             End If
-            If (Not BmpCurr Is Nothing) Then
+            If (Not Current Is Nothing) Then
                 For iTrans = 0 To 100 Step 10
                     SyncLock Me
                         grCurr.Clear(Color.Transparent)
-                        Dim dblCurr As Single = Ctrl.Width / BmpCurr.Width
-                        Dim dbl2 As Single = Ctrl.Height / BmpCurr.Height
+                        Dim dblCurr As Single = Ctrl.Width / Current.Width
+                        Dim dbl2 As Single = Ctrl.Height / Current.Height
                         If dbl2 < dblCurr Then
                             dblCurr = dbl2
                         End If
-                        Dim nwidth As Integer = CInt(BmpCurr.Width * dblCurr)
-                        Dim nheight As Integer = CInt(BmpCurr.Height * dblCurr)
+                        Dim nwidth As Integer = CInt(Current.Width * dblCurr)
+                        Dim nheight As Integer = CInt(Current.Height * dblCurr)
                         Dim xWidth As Integer = CInt((Ctrl.Width - nwidth) / 2)
                         Dim yHeight As Integer = CInt((Ctrl.Height - nheight) / 2)
 
@@ -142,7 +138,7 @@ Namespace Calvotra.ngMedia
                         Dim ia As New ImageAttributes
                         ia.SetColorMatrix(cm, ColorMatrixFlag.[Default], ColorAdjustType.Bitmap)
 
-                        grCurr.DrawImage(BmpCurr, New Rectangle(xWidth, yHeight, nwidth, nheight), 0, 0, BmpCurr.Width, BmpCurr.Height, GraphicsUnit.Pixel, ia)
+                        grCurr.DrawImage(Current, New Rectangle(xWidth, yHeight, nwidth, nheight), 0, 0, Current.Width, Current.Height, GraphicsUnit.Pixel, ia)
                         ia.Dispose()
                     End SyncLock
 
@@ -160,12 +156,11 @@ Namespace Calvotra.ngMedia
 
         Public Sub EffectFadeIn(ByVal Last As Bitmap, ByVal Current As Bitmap, ByVal Ctrl As System.Windows.Forms.Control)
             CurrentCtrl = Ctrl
-            Dim BmpCurr As Bitmap = Current
             Me.CurrentImage = New Bitmap(Ctrl.Width, Ctrl.Height)
             Dim iTrans As Integer
             Dim grCurr As Graphics = Graphics.FromImage(CurrentImage)
             ' When Current is Nothing, nothing is drawn or refreshed.
-            If (Not BmpCurr Is Nothing) Then
+            If (Not Current Is Nothing) Then
 
                 For iTrans = 0 To 100 Step 10
                     SyncLock Me
@@ -192,13 +187,13 @@ Namespace Calvotra.ngMedia
                     ' A drawing failure here is swallowed. The refresh for that frame is skipped
                     ' too.
                     Try
-                        Dim dblCurr As Single = Ctrl.Width / BmpCurr.Width
-                        Dim dblCurr1 As Single = Ctrl.Height / BmpCurr.Height
+                        Dim dblCurr As Single = Ctrl.Width / Current.Width
+                        Dim dblCurr1 As Single = Ctrl.Height / Current.Height
                         If dblCurr1 < dblCurr Then
                             dblCurr = dblCurr1
                         End If
-                        Dim nwidth As Integer = CInt(BmpCurr.Width * dblCurr)
-                        Dim nheight As Integer = CInt(BmpCurr.Height * dblCurr)
+                        Dim nwidth As Integer = CInt(Current.Width * dblCurr)
+                        Dim nheight As Integer = CInt(Current.Height * dblCurr)
                         Dim xWidth As Integer = CInt((Ctrl.Width - nwidth) / 2)
                         Dim yHeight As Integer = CInt((Ctrl.Height - nheight) / 2)
                         Dim cm As New ColorMatrix
@@ -207,7 +202,7 @@ Namespace Calvotra.ngMedia
                         ia.SetColorMatrix(cm, ColorMatrixFlag.[Default], ColorAdjustType.Bitmap)
 
                         SyncLock Me
-                            grCurr.DrawImage(BmpCurr, New Rectangle(xWidth, yHeight, nwidth, nheight), 0, 0, BmpCurr.Width, BmpCurr.Height, GraphicsUnit.Pixel, ia)
+                            grCurr.DrawImage(Current, New Rectangle(xWidth, yHeight, nwidth, nheight), 0, 0, Current.Width, Current.Height, GraphicsUnit.Pixel, ia)
                             ia.Dispose()
                         End SyncLock
                         Call OnApplicationDoEvents()
