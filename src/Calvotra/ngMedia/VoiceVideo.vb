@@ -103,11 +103,9 @@ Public Class VoiceVideo : Implements IDisposable
 
         If PlayStart Then
             Call Me.ReleaseFilterGraph()
-            Dim filterGraphType As Type
 
             If _FilterGraph2 Is Nothing Then
-                filterGraphType = GetType(FilgraphManagerClass)
-                _FilterGraph2 = DirectCast(Activator.CreateInstance(filterGraphType), FilgraphManager)
+                _FilterGraph2 = New FilgraphManagerClass()
             End If
 
             _basicAudio = DirectCast(_FilterGraph2, QuartzTypeLib.IBasicAudio)
@@ -123,7 +121,7 @@ Public Class VoiceVideo : Implements IDisposable
                 If Me.CurrentPlayIndex >= Me.Items.Count Then
                     Me.CurrentPlayIndex = 0
                 Else
-                    PlayStart = Me.PlayStart()
+                    Me.PlayStart()
                 End If
                 PlayStart = False
             End Try
@@ -348,7 +346,7 @@ Public Class VoiceVideo : Implements IDisposable
 
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Dim Result As Boolean = Me.PlayStop
+        Me.PlayStop()
         ' Ends the poll thread even if PlayStop failed.
         Me._PlayThreadPause = True
         Me._FilterGraph2 = Nothing
